@@ -1,0 +1,40 @@
+Namespace egSrpr
+Public Class Program
+
+#Region "User Access Control"
+
+    Public Shared Function IsUserAdmin() As Boolean
+        'return true if the current user is an administrator'
+        Dim userIdentity As Security.Principal.WindowsIdentity = Security.Principal.WindowsIdentity.GetCurrent
+        If userIdentity IsNot Nothing Then
+            Dim userPrincipal As New Security.Principal.WindowsPrincipal(userIdentity)
+            ' Under UAC a non-elevated administrator token is not in this role, so this returns
+            ' False until elevated.
+            Return userPrincipal.IsInRole(Security.Principal.WindowsBuiltInRole.Administrator)
+        Else
+            Return False
+        End If
+    End Function
+    Public Shared Function RestartIfRequired(ByVal args() As String) As Boolean
+
+        Try
+            Dim startInfo As New ProcessStartInfo()
+            startInfo.FileName = System.Reflection.Assembly.GetExecutingAssembly().Location
+            startInfo.UseShellExecute = True
+            ' The runas verb works only with UseShellExecute True.
+            startInfo.Verb = "runas" 'indicates to elevate privileges
+            ' Set before Start, so the result is True even when Start throws, e.g. when the prompt
+            ' is declined.
+            RestartIfRequired = True
+            Dim p As New Process()
+            p.StartInfo = startInfo
+            p.Start()
+        Catch
+            'If we are this far we can't elevate privileges and therefore cannot sensibly continue'
+        End Try
+    End Function
+
+#End Region
+
+End Class
+End Namespace
