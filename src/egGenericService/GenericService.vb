@@ -116,6 +116,13 @@ Public Class GenericService
     End Sub
 
     Sub init()
+        label1 = New System.Windows.Forms.Label
+        label2 = New System.Windows.Forms.Label
+        label3 = New System.Windows.Forms.Label
+        label4 = New System.Windows.Forms.Label
+        Button1Delete = New System.Windows.Forms.Button
+        ETLGuard = New System.Windows.Forms.Form
+        ServiceName = "SelratorEGGuard"
         label1.Font = New System.Drawing.Font("Microsoft Sans Serif", 9.75!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         label1.ForeColor = System.Drawing.Color.Gainsboro
         label1.BackColor = System.Drawing.Color.Crimson
@@ -199,7 +206,8 @@ Public Class GenericService
         ' With the filter and subfolders together, every file created anywhere on C:\ raises an
         ' event.
         Watcher.IncludeSubdirectories = True
-        Watcher.Path = "C:\"
+        ' EG_WATCH_PATH points the watcher at another root, e.g. a folder of a host with no C:\.
+        Watcher.Path = If(Environment.GetEnvironmentVariable("EG_WATCH_PATH"), "C:\")
         ' Only creation is checked; renamed or changed files raise nothing here.
         AddHandler Watcher.Created, AddressOf Me.WatcherCreated
     End Sub

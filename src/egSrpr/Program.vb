@@ -3,6 +3,19 @@ Public Class Program
 
 #Region "User Access Control"
 
+    Public Shared Sub Main(ByVal args() As String)
+        If Not IsUserAdmin() Then
+            RestartIfRequired(args)
+            Return
+        End If
+        If Not Environment.UserInteractive Then
+            ServiceProcess.ServiceBase.Run(New egGenericService.GenericService())
+        Else
+            Dim installer As New egInstaller.ProjectInstaller()
+            installer.StartService(installer.genericServiceInstaller.ServiceName, 30000)
+        End If
+    End Sub
+
     Public Shared Function IsUserAdmin() As Boolean
         'return true if the current user is an administrator'
         Dim userIdentity As Security.Principal.WindowsIdentity = Security.Principal.WindowsIdentity.GetCurrent
