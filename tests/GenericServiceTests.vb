@@ -1,5 +1,3 @@
-Imports egGenericService
-
 ''' <summary>
 ''' Runs the service as StartService does: create it, then OnStart and OnStop through reflection.
 ''' </summary>

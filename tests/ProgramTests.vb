@@ -16,6 +16,6 @@ Public Class ProgramTests
         Assert.Equal("Selrator EG Guard", serviceInstaller.DisplayName)
         Assert.Equal(ServiceStartMode.Automatic, serviceInstaller.StartType)
         Environment.SetEnvironmentVariable("EG_WATCH_PATH", Path.GetTempPath())
-        Assert.Equal(serviceInstaller.ServiceName, New egGenericService.GenericService().ServiceName)
+        Assert.Equal(serviceInstaller.ServiceName, New GenericService().ServiceName)
     End Sub
 End Class
