@@ -10,6 +10,8 @@ Public Class GenericServiceTests
     Public Sub New()
         Directory.CreateDirectory(Path.Combine(watched, "sub"))
         Environment.SetEnvironmentVariable("EG_WATCH_PATH", watched)
+        ' Under MONO_IOMAP=all the folder C: in the working directory stands in for drive C:.
+        Directory.CreateDirectory("C:")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -20,7 +22,7 @@ Public Class GenericServiceTests
         GetType(GenericService).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(service, args)
     End Sub
 
-    Private Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
+    Friend Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
         Dim deadline As DateTime = DateTime.Now.AddSeconds(30)
         Do Until condition() OrElse DateTime.Now > deadline
             Threading.Thread.Sleep(50)
@@ -35,9 +37,47 @@ Public Class GenericServiceTests
         Try
             Dim listed As String = Path.Combine(watched, "sub", "eicar.com")
             File.WriteAllText(listed, Eicar)
-            Assert.True(WaitFor(Function() service.ETLGuard.Visible))
+            Assert.True(WaitFor(Function() service.ETLGuard.Visible AndAlso service.ETLGuard.IsHandleCreated))
             Assert.Equal(listed, service.label2.Text)
             Assert.Equal("44D88612FEA8A8F36DE82E1278ABB02F", service.label3.Text)
+            service.ETLGuard.Invoke(New Action(AddressOf service.Button1Delete.PerformClick))
+            Assert.True(WaitFor(Function() Not File.Exists(listed)))
+        Finally
+            Invoke(service, "OnStop")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TwoListedFilesAtOnceAreShownAndDeletedInTurn()
+        Dim service As New GenericService()
+        Invoke(service, "OnStart", New Object() {New String() {}})
+        Try
+            File.WriteAllText(Path.Combine(watched, "one.com"), Eicar)
+            File.WriteAllText(Path.Combine(watched, "two.com"), Eicar)
+            Assert.True(WaitFor(Function() service.ETLGuard.Visible AndAlso service.ETLGuard.IsHandleCreated))
+            Dim shown As String = service.label2.Text
+            service.ETLGuard.Invoke(New Action(AddressOf service.Button1Delete.PerformClick))
+            Assert.True(WaitFor(Function() Not File.Exists(shown) AndAlso service.label2.Text <> shown AndAlso service.ETLGuard.Visible AndAlso service.ETLGuard.IsHandleCreated))
+            Assert.Equal(1, Directory.GetFiles(watched).Length)
+            service.ETLGuard.Invoke(New Action(AddressOf service.Button1Delete.PerformClick))
+            Assert.True(WaitFor(Function() Directory.GetFiles(watched).Length = 0))
+        Finally
+            Invoke(service, "OnStop")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ListedFileStillBeingWrittenIsCheckedOnceClosed()
+        Dim service As New GenericService()
+        Invoke(service, "OnStart", New Object() {New String() {}})
+        Try
+            Dim listed As String = Path.Combine(watched, "slow.com")
+            Using writer As New StreamWriter(New FileStream(listed, FileMode.CreateNew, FileAccess.Write, FileShare.Read))
+                Threading.Thread.Sleep(1000)
+                writer.Write(Eicar)
+            End Using
+            Assert.True(WaitFor(Function() service.ETLGuard.Visible AndAlso service.ETLGuard.IsHandleCreated))
+            Assert.Equal(listed, service.label2.Text)
             service.ETLGuard.Invoke(New Action(AddressOf service.Button1Delete.PerformClick))
             Assert.True(WaitFor(Function() Not File.Exists(listed)))
         Finally
@@ -83,8 +123,6 @@ Public Class GenericServiceTests
 
     <Fact>
     Public Sub LogStringAddsOneLinePerCall()
-        ' Under MONO_IOMAP=all the folder C: in the working directory stands in for drive C:.
-        Directory.CreateDirectory("C:")
         Dim log As String = Path.Combine("C:", "GenericService_Output.log")
         Dim before As Integer = If(File.Exists(log), File.ReadAllLines(log).Length, 0)
         Dim service As New GenericService()

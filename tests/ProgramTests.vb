@@ -1,10 +1,21 @@
 Public Class ProgramTests
 
     <Fact>
-    Public Sub RootIsAdministratorAndRestartReportsTrue()
+    Public Sub RootIsAdministratorAndRestartPassesTheArgumentsOn()
         Assert.True(egSrpr.Program.IsUserAdmin())
-        Assert.True(egSrpr.Program.RestartIfRequired(New String() {}))
+        Assert.True(egSrpr.Program.RestartIfRequired(New String() {"first", "second arg"}))
+        ' The new process's command line, read from /proc, ends with the arguments as given.
+        Dim expected As String = "App.exe" & vbNullChar & "first" & vbNullChar & "second arg" & vbNullChar
+        Assert.True(GenericServiceTests.WaitFor(Function() Directory.GetDirectories("/proc").Any(Function(d) CommandLineOf(d).EndsWith(expected))))
     End Sub
+
+    Private Shared Function CommandLineOf(ByVal processFolder As String) As String
+        Try
+            Return File.ReadAllText(Path.Combine(processFolder, "cmdline"))
+        Catch
+            Return ""
+        End Try
+    End Function
 
     <Fact>
     Public Sub InstallerRegistersAutomaticLocalSystemServiceUnderTheServiceName()

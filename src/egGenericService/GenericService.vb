@@ -68,6 +68,8 @@ Public Class GenericService
     Protected Overrides Sub OnStop()
         ' Clearing the flag ends ThreadProc's loop on its next pass.
         continueRunning = False
+        ' Waiting for the loop to end keeps it from enabling the watcher again after this.
+        thread1.Join()
         Watcher.EnableRaisingEvents = False
 
     End Sub
@@ -245,7 +247,6 @@ Public Class GenericService
             ' FileShare.None fails while any other handle is open, which is what marks the file as
             ' locked.
             stream = filew.Open(FileMode.Open, FileAccess.Read, FileShare.None)
-            stream.Unlock(0, stream.Length)
         Catch
             ' The file is locked
             IsFileLocked = True
@@ -256,46 +257,53 @@ Public Class GenericService
     Sub WatcherCreated(ByVal sender As Object, ByVal e As System.IO.FileSystemEventArgs)
         Try
             ' The short pause gives the creating process time to finish writing before the file is
-            ' hashed.
-            System.Threading.Thread.Sleep(100)
-            ' A hit means the hash appears anywhere in the list text, not necessarily as a whole
-            ' line.
-            If InStr(Box.Text, GetMD5(e.FullPath)) > 0 Then
+            ' hashed; a file its writer still holds is waited for, up to 10 seconds.
+            Dim waited As Integer = 0
+            Do
+                System.Threading.Thread.Sleep(100)
+                waited += 100
+            Loop While waited < 10000 AndAlso System.IO.File.Exists(e.FullPath) AndAlso IsFileLocked(New System.IO.FileInfo(e.FullPath))
+            ' One event at a time uses the window and its labels; another waits until it closes.
+            SyncLock ETLGuard
+                ' A hit means the hash appears anywhere in the list text, not necessarily as a whole
+                ' line.
+                If InStr(Box.Text, GetMD5(e.FullPath)) > 0 Then
 
-                Dim fullPath As String = e.FullPath
-                label2.Text = e.FullPath
-                label3.Text = Me.GetMD5(fullPath)
-                Beep()
+                    Dim fullPath As String = e.FullPath
+                    label2.Text = e.FullPath
+                    label3.Text = Me.GetMD5(fullPath)
+                    Beep()
 
-                ' ShowDialog blocks this handler until the window closes; the Delete button closes
-                ' it with OK.
-                If ETLGuard.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-                    Dim file As New System.IO.FileInfo(fullPath)
+                    ' ShowDialog blocks this handler until the window closes; the Delete button closes
+                    ' it with OK.
+                    If ETLGuard.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
+                        Dim file As New System.IO.FileInfo(fullPath)
 
-                    Try
-                        file.Delete()
-                    Catch
-                        If IsFileLocked(file) Then
-                            Try
-                                file.Delete()
+                        Try
+                            file.Delete()
+                        Catch
+                            If IsFileLocked(file) Then
+                                Try
+                                    file.Delete()
 
-                            Catch
+                                Catch
 
-                            End Try
+                                End Try
+                            End If
+                        End Try
+                        If file.Exists Then
+                            file.Delete()
+
                         End If
-                    End Try
-                    If file.Exists Then
-                        file.Delete()
 
                     End If
 
                 End If
-
-            End If
-            ' Any failure, such as a file already gone or still locked, drops the event without a
-            ' trace.
+            End SyncLock
             GC.Collect()
-        Catch
+        Catch ex As Exception
+            ' Any failure, such as a file already gone or still locked, is logged with the file's path.
+            LogString(e.FullPath & ": " & ex.Message)
         End Try
     End Sub
     Sub Button1Delete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)

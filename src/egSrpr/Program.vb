@@ -33,15 +33,19 @@ Public Class Program
         Try
             Dim startInfo As New ProcessStartInfo()
             startInfo.FileName = System.Reflection.Assembly.GetExecutingAssembly().Location
+            ' Each argument is quoted; its quotes, and the backslashes before a quote or at its end, are
+            ' escaped.
+            startInfo.Arguments = String.Join(" ", Array.ConvertAll(args, Function(a) """" & Text.RegularExpressions.Regex.Replace(Text.RegularExpressions.Regex.Replace(a, "(\\*)""", "$1$1\"""), "(\\+)$", "$1$1") & """"))
             startInfo.UseShellExecute = True
             ' The runas verb works only with UseShellExecute True.
             startInfo.Verb = "runas" 'indicates to elevate privileges
             ' Set before Start, so the result is True even when Start throws, e.g. when the prompt
             ' is declined.
             RestartIfRequired = True
-            Dim p As New Process()
-            p.StartInfo = startInfo
-            p.Start()
+            Using p As New Process()
+                p.StartInfo = startInfo
+                p.Start()
+            End Using
         Catch
             'If we are this far we can't elevate privileges and therefore cannot sensibly continue'
         End Try
