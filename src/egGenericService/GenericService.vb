@@ -55,11 +55,11 @@ Public Class GenericService
         ' Loads only while the box is empty, so a second call keeps the list already read.
         If Box.Lines.Length = 0 Then
             Dim executingAssemblyLocation As String = System.Reflection.Assembly.GetExecutingAssembly().Location
-            Dim filePath As String = System.IO.Path.GetDirectoryName(executingAssemblyLocation)
+            Dim assemblyFolder As String = System.IO.Path.GetDirectoryName(executingAssemblyLocation)
             ' The list sits beside the assembly, e.g. an assembly in C:\Svc reads
             ' C:\Svc\Data\viruslist.txt.
-            Dim hx As String = filePath & "\Data\viruslist.txt"
-            Dim readFile As StreamReader = New StreamReader(hx)
+            Dim listPath As String = assemblyFolder & "\Data\viruslist.txt"
+            Dim readFile As StreamReader = New StreamReader(listPath)
             Box.Text = readFile.ReadToEnd
             readFile.Close()
         End If
@@ -218,14 +218,14 @@ Public Class GenericService
     ''' The argument is a file path; the result is 32 uppercase hex characters, two per hash byte,
     ''' e.g. byte 10 becomes "0A".
     ''' </summary>
-    Function GetMD5(ByVal content As String) As String
+    Function GetMD5(ByVal filePath As String) As String
 
         Dim MD5 As String = ""
 
         Dim hasher As MD5CryptoServiceProvider = New MD5CryptoServiceProvider
         ' FileShare.Read lets other readers keep the file open, but the open fails while a writer
         ' holds it.
-        Dim stream As FileStream = New FileStream(content, FileMode.Open, FileAccess.Read, FileShare.Read, 8192)
+        Dim stream As FileStream = New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.Read, 8192)
         hasher.ComputeHash(stream)
         stream.Close()
 
@@ -240,13 +240,13 @@ Public Class GenericService
 
         Return MD5
     End Function
-    Function IsFileLocked(ByVal filew As IO.FileInfo) As Boolean
+    Function IsFileLocked(ByVal file As IO.FileInfo) As Boolean
         Dim stream As FileStream = Nothing
         IsFileLocked = False
         Try
             ' FileShare.None fails while any other handle is open, which is what marks the file as
             ' locked.
-            stream = filew.Open(FileMode.Open, FileAccess.Read, FileShare.None)
+            stream = file.Open(FileMode.Open, FileAccess.Read, FileShare.None)
         Catch
             ' The file is locked
             IsFileLocked = True
