@@ -92,8 +92,7 @@ Public Class GenericService
         uruchomionyProces = Diagnostics.Process.GetProcessesByName(ProcessName)
         'Wyciagniecie sciezki do programu
         Dim wyciagniecieScierzki As String
-        Dim tmp As String = System.Reflection.Assembly.GetExecutingAssembly().Location
-        wyciagniecieScierzki = System.IO.Path.GetDirectoryName(tmp)
+        wyciagniecieScierzki = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
         Dim p As Diagnostics.Process
         For Each p In uruchomionyProces
             If p.ProcessName.ToUpper() <> ProcessName.ToUpper() Then
@@ -220,8 +219,6 @@ Public Class GenericService
     ''' </summary>
     Function GetMD5(ByVal filePath As String) As String
 
-        Dim MD5 As String = ""
-
         Dim hasher As MD5CryptoServiceProvider = New MD5CryptoServiceProvider
         ' FileShare.Read lets other readers keep the file open, but the open fails while a writer
         ' holds it.
@@ -236,9 +233,7 @@ Public Class GenericService
         For Each b In bytes
             sb.Append(String.Format("{0:X2}", b))
         Next
-        MD5 = sb.ToString
-
-        Return MD5
+        Return sb.ToString
     End Function
     Function IsFileLocked(ByVal file As IO.FileInfo) As Boolean
         Dim stream As FileStream = Nothing
@@ -269,15 +264,14 @@ Public Class GenericService
                 ' line.
                 If InStr(Box.Text, GetMD5(e.FullPath)) > 0 Then
 
-                    Dim fullPath As String = e.FullPath
                     label2.Text = e.FullPath
-                    label3.Text = Me.GetMD5(fullPath)
+                    label3.Text = Me.GetMD5(e.FullPath)
                     Beep()
 
                     ' ShowDialog blocks this handler until the window closes; the Delete button closes
                     ' it with OK.
                     If ETLGuard.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-                        Dim file As New System.IO.FileInfo(fullPath)
+                        Dim file As New System.IO.FileInfo(e.FullPath)
 
                         Try
                             file.Delete()
