@@ -30,74 +30,76 @@ Public Class GenericServiceTests
         Return condition()
     End Function
 
-    <Fact>
-    Public Sub ListedFileInSubfolderShowsWindowAndDeleteRemovesIt()
+    Private Shared Sub WithStartedService(ByVal test As Action(Of GenericService))
         Dim service As New GenericService()
         Invoke(service, "OnStart", New Object() {New String() {}})
         Try
-            Dim listed As String = Path.Combine(watched, "sub", "eicar.com")
-            File.WriteAllText(listed, Eicar)
-            Assert.True(WaitFor(Function() service.ETLGuard.Visible AndAlso service.ETLGuard.IsHandleCreated))
-            Assert.Equal(listed, service.label2.Text)
-            Assert.Equal("44D88612FEA8A8F36DE82E1278ABB02F", service.label3.Text)
-            service.ETLGuard.Invoke(New Action(AddressOf service.Button1Delete.PerformClick))
-            Assert.True(WaitFor(Function() Not File.Exists(listed)))
+            test(service)
         Finally
             Invoke(service, "OnStop")
         End Try
+    End Sub
+
+    Private Shared Function WindowIsShown(ByVal service As GenericService) As Boolean
+        Return service.ETLGuard.Visible AndAlso service.ETLGuard.IsHandleCreated
+    End Function
+
+    Private Shared Sub PressDelete(ByVal service As GenericService)
+        service.ETLGuard.Invoke(New Action(AddressOf service.Button1Delete.PerformClick))
+    End Sub
+
+    <Fact>
+    Public Sub ListedFileInSubfolderShowsWindowAndDeleteRemovesIt()
+        WithStartedService(Sub(service)
+            Dim listed As String = Path.Combine(watched, "sub", "eicar.com")
+            File.WriteAllText(listed, Eicar)
+            Assert.True(WaitFor(Function() WindowIsShown(service)))
+            Assert.Equal(listed, service.label2.Text)
+            Assert.Equal("44D88612FEA8A8F36DE82E1278ABB02F", service.label3.Text)
+            PressDelete(service)
+            Assert.True(WaitFor(Function() Not File.Exists(listed)))
+        End Sub)
     End Sub
 
     <Fact>
     Public Sub TwoListedFilesAtOnceAreShownAndDeletedInTurn()
-        Dim service As New GenericService()
-        Invoke(service, "OnStart", New Object() {New String() {}})
-        Try
+        WithStartedService(Sub(service)
             File.WriteAllText(Path.Combine(watched, "one.com"), Eicar)
             File.WriteAllText(Path.Combine(watched, "two.com"), Eicar)
-            Assert.True(WaitFor(Function() service.ETLGuard.Visible AndAlso service.ETLGuard.IsHandleCreated))
+            Assert.True(WaitFor(Function() WindowIsShown(service)))
             Dim shown As String = service.label2.Text
-            service.ETLGuard.Invoke(New Action(AddressOf service.Button1Delete.PerformClick))
-            Assert.True(WaitFor(Function() Not File.Exists(shown) AndAlso service.label2.Text <> shown AndAlso service.ETLGuard.Visible AndAlso service.ETLGuard.IsHandleCreated))
+            PressDelete(service)
+            Assert.True(WaitFor(Function() Not File.Exists(shown) AndAlso service.label2.Text <> shown AndAlso WindowIsShown(service)))
             Assert.Equal(1, Directory.GetFiles(watched).Length)
-            service.ETLGuard.Invoke(New Action(AddressOf service.Button1Delete.PerformClick))
+            PressDelete(service)
             Assert.True(WaitFor(Function() Directory.GetFiles(watched).Length = 0))
-        Finally
-            Invoke(service, "OnStop")
-        End Try
+        End Sub)
     End Sub
 
     <Fact>
     Public Sub ListedFileStillBeingWrittenIsCheckedOnceClosed()
-        Dim service As New GenericService()
-        Invoke(service, "OnStart", New Object() {New String() {}})
-        Try
+        WithStartedService(Sub(service)
             Dim listed As String = Path.Combine(watched, "slow.com")
             Using writer As New StreamWriter(New FileStream(listed, FileMode.CreateNew, FileAccess.Write, FileShare.Read))
                 Threading.Thread.Sleep(1000)
                 writer.Write(Eicar)
             End Using
-            Assert.True(WaitFor(Function() service.ETLGuard.Visible AndAlso service.ETLGuard.IsHandleCreated))
+            Assert.True(WaitFor(Function() WindowIsShown(service)))
             Assert.Equal(listed, service.label2.Text)
-            service.ETLGuard.Invoke(New Action(AddressOf service.Button1Delete.PerformClick))
+            PressDelete(service)
             Assert.True(WaitFor(Function() Not File.Exists(listed)))
-        Finally
-            Invoke(service, "OnStop")
-        End Try
+        End Sub)
     End Sub
 
     <Fact>
     Public Sub UnlistedFileShowsNoWindowAndStays()
-        Dim service As New GenericService()
-        Invoke(service, "OnStart", New Object() {New String() {}})
-        Try
+        WithStartedService(Sub(service)
             Dim unlisted As String = Path.Combine(watched, "plain.txt")
             File.WriteAllText(unlisted, "harmless")
             Threading.Thread.Sleep(2000)
             Assert.False(service.ETLGuard.Visible)
             Assert.True(File.Exists(unlisted))
-        Finally
-            Invoke(service, "OnStop")
-        End Try
+        End Sub)
     End Sub
 
     <Fact>
